@@ -43,7 +43,7 @@ Public Class Form1
     Public Const XBEE_RECV_REQ_NEW As Integer = &H81 'Remote is asking DIY if new data is available
     Public Const XBEE_RECV_REQ_NEW_OFF As Integer = &H82
     Public Const XBEE_RECV_NEW_THRESH As Integer = &H83 ' New output <BCD value (1 byte)><BCD Low button thresh (1 bytes)><BCD high button thresh (1 byte)>
-    Public Const XBEE_RECV_DISP_VAL As Integer = &H84 'This byte specifies a 1-byte value to be placed on the right (for now) Debug Display Line
+    Public Const XBEE_RECV_DISP_VAL As Integer = &H84 'This byte specifies a 2-byte value (high byte first) to be placed on the LCD Display
     Public Const XBEE_RECV_DISP_STR As Integer = &H85 'This byte specifies a string to be placed on the LCD Display
     Public Const XBEE_PLAY_SOUND As Integer = &H86
     Public Const XBEE_SSC_MODE_EXITED As Integer = &H87
@@ -942,7 +942,7 @@ Public Class Form1
                         fNewPacketMsgMode = False
                     ElseIf pRx(pOffset + PKT_BTNLOW) = XBEE_RECV_DISP_VAL Then
                         If wLen = 2 Then
-                            DisplayRemoteValue(pRx(pOffset + PKT_BTNLOW + 1) << 8 + pRx(pOffset + PKT_BTNLOW + 1 + 1))
+                            DisplayRemoteValue((CUShort(pRx(pOffset + PKT_BTNLOW + 1)) << 8) + pRx(pOffset + PKT_BTNLOW + 1 + 1))
                         End If
                     ElseIf pRx(pOffset + PKT_BTNLOW) = XBEE_RECV_DISP_STR Then
 
@@ -1039,7 +1039,11 @@ Public Class Form1
 
     End Sub
     Public Sub DisplayRemoteValue(ByVal bVal As UInt16)
-
+        If Me.LCDLB.InvokeRequired Then
+            Me.Invoke(New SetTextCallback(AddressOf AddItemToLB), New Object() {bVal.ToString})
+        Else
+            AddItemToLB(bVal.ToString)
+        End If
     End Sub
 
     Private Sub ComLB_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ComLB.SelectedIndexChanged
