@@ -1250,7 +1250,7 @@ Exit1:
         ReadInteger = CInt(dataValue(0)) Or _
                         CInt(dataValue(1)) * 256 Or _
                         CInt(dataValue(2)) * 65536 Or _
-                        CInt(dataValue(3)) * 16777216
+                        CInt(dataValue(3)) << 24
 
     End Function
 
