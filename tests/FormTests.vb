@@ -1,6 +1,12 @@
 <Collection("program")>
 Public Class FormTests
 
+    Private ReadOnly radio As Radio
+
+    Public Sub New(ByVal radio As Radio)
+        Me.radio = radio
+    End Sub
+
     Private Shared ReadOnly Rover As String = "1 - Rover (13A200 40A1B2C3) "
     Private Shared ReadOnly Walker As String = "2 - Walker (13A200 40A1B2C4) "
     Private Shared ReadOnly Crawler As String = "3 - Crawler (13A200 40A1B2C5) "
@@ -116,7 +122,8 @@ Public Class FormTests
 
     <Fact>
     Public Sub SettingsChangedInARunComeBackAtTheNextStart()
-        FreshStart.Create().Run("BEEF", 900)
-        Assert.Equal("BEEF, 900", FreshStart.Create().Run(Nothing, 0))
+        radio.WaitUntilIdle()
+        FreshStart.Create().Run(True)
+        Assert.Equal(Radio.Port & " | BEEF | 3 - Crawler | " & Rover & ", " & Crawler & " | 900", FreshStart.Create().Run(False))
     End Sub
 End Class

@@ -93,7 +93,7 @@ Public Class RunningProgram
     End Function
 End Class
 
-' The program's own start, its Main, in a fresh application domain as a new process runs it.
+'' The program's own start, its Main, in a fresh application domain as a new process runs it.
 Public Class FreshStart
     Inherits MarshalByRefObject
 
@@ -102,18 +102,24 @@ Public Class FreshStart
         Return DirectCast(domain.CreateInstanceAndUnwrap(GetType(FreshStart).Assembly.FullName, GetType(FreshStart).FullName), FreshStart)
     End Function
 
-    ' Returns "XBee My text, window width" as the window opens, then types the new XBee My,
-    ' widens the window (when given) and closes it.
-    Public Function Run(ByVal newMy As String, ByVal newWidth As Integer) As String
+    ' Returns what the window shows as it opens (port, XBee My, Destination Low, robot list and
+    ' width); then, when asked, chooses the port, types XBee My, discovers the robots, deletes the
+    ' second, types a Destination Low and widens the window; and closes it.
+    Public Function Run(ByVal change As Boolean) As String
         Dim main As New Thread(Sub() AppDomain.CurrentDomain.ExecuteAssembly(GetType(Form1).Assembly.Location))
         main.SetApartmentState(ApartmentState.STA)
         main.Start()
         Dim f As Form1 = RunningProgram.OpenedForm()
-        Dim seen = DirectCast(f.Invoke(Function() f.XBeeMy.Text & ", " & f.Width), String)
+        Dim seen = DirectCast(f.Invoke(Function() String.Join(" | ", {f.ComLB.Text, f.XBeeMy.Text, f.XBeeDL.Text, String.Join(", ", f.XBeeDL.Items.Cast(Of String)), f.Width.ToString})), String)
         f.Invoke(Sub()
-                     If newMy IsNot Nothing Then
-                         f.XBeeMy.Text = newMy
-                         f.Width = newWidth
+                     If change Then
+                         f.ComLB.SelectedIndex = f.ComLB.Items.IndexOf(Radio.Port)
+                         f.XBeeMy.Text = "BEEF"
+                         f.Discover.PerformClick()
+                         f.XBeeDL.SelectedIndex = 1
+                         f.XBDLCM_DeleteItem.PerformClick()
+                         f.XBeeDL.Text = "3 - Crawler"
+                         f.Width = 900
                      End If
                      f.Close()
                  End Sub)

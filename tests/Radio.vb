@@ -19,6 +19,18 @@ Public Class Radio
         robot.Start()
         robot.BeginOutputReadLine()
         WaitFor("radio and robot on", 0)
+        Configure(apiMode:=True)
+    End Sub
+
+    ' Sets the radio's API mode through its command mode, as a terminal program on the port does.
+    Public Sub Configure(ByVal apiMode As Boolean)
+        Using port As New IO.Ports.SerialPort(Radio.Port, 38400) With {.NewLine = vbCr, .ReadTimeout = 2000}
+            port.Open()
+            port.Write("+++")
+            Thread.Sleep(50)
+            port.Write("ATAP " & If(apiMode, 1, 0) & vbCr & "ATCN" & vbCr)
+            Assert.Equal({"OK", "OK", "OK"}, {port.ReadLine(), port.ReadLine(), port.ReadLine()})
+        End Using
     End Sub
 
     Public Function Mark() As Integer

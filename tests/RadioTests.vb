@@ -79,6 +79,15 @@ Public Class RadioTests
     End Sub
 
     <Fact>
+    Public Sub ConnectTurnsOnApiModeOfARadioInCommandMode()
+        radio.Configure(apiMode:=False)
+        Using p = Connected("1 - Rover")
+            radio.WaitFor("^Rover: data ", radio.Mark())
+            Disconnect(p)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConnectWithoutAnXBeeMyStaysDisconnected()
         RunningProgram.Saved(Radio.Port, "", "1 - Rover")
         Using p As New RunningProgram
