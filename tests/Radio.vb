@@ -72,6 +72,8 @@ Public Class Radio
     Public Sub Dispose() Implements IDisposable.Dispose
         robot.Kill()
         socat.Kill()
+        IO.File.Delete(Port)
+        IO.File.Delete(FarEnd)
     End Sub
 End Class
 
