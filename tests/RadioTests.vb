@@ -104,7 +104,7 @@ Public Class RadioTests
         Using p As New RunningProgram
             p.Ui(Sub() p.Form.Discover.PerformClick())
             Assert.Equal({"Start Robot Search", "Item Updated: " & rover, "Duplicate Found: " & walker, "Found: " & crawler, "Robot Search - Completed"},
-                         p.Lcd().Where(Function(l) Not l.StartsWith("OK")).ToArray())
+                         p.Lcd())
             Assert.Equal({rover, walker, crawler}, p.Ui(Function() p.Form.XBeeDL.Items.Cast(Of String).ToArray()))
             Assert.Equal({rover, walker, crawler}, s.RobotList.Cast(Of String).ToArray())
         End Using
