@@ -39,7 +39,11 @@ Module RadioRobot
         Console.WriteLine(Usage)
         Dim line As String = Console.ReadLine()
         Do While line IsNot Nothing AndAlso line.Trim() <> "quit"
-            RobotCommand(line.Trim())
+            Try
+                RobotCommand(line.Trim())
+            Catch ex As Exception
+                Console.WriteLine(Usage)
+            End Try
             line = Console.ReadLine()
         Loop
     End Sub
