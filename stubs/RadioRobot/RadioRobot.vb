@@ -94,8 +94,7 @@ Module RadioRobot
             ElseIf param = "" Then
                 Reply(If(registers.ContainsKey(cmd), registers(cmd), "ERROR"))
             Else
-                registers(cmd) = If(cmd = "NI", param, Hex(Convert.ToUInt32(param, 16)))
-                If cmd = "AP" Then apiMode = registers(cmd) <> "0"
+                SetRegister(cmd, If(cmd = "NI", param, Hex(Convert.ToUInt32(param, 16))))
                 Reply("OK")
             End If
         Catch ex As FormatException
@@ -122,6 +121,12 @@ Module RadioRobot
         End If
     End Sub
 
+    ' AP turns API mode on or off as it is set.
+    Private Sub SetRegister(ByVal cmd As String, ByVal value As String)
+        registers(cmd) = value
+        If cmd = "AP" Then apiMode = value <> "0"
+    End Sub
+
     ' AT command frame: 0x08, frame id, command, parameter; answered by 0x88 frames.
     Private Sub AtFrame(ByVal data As Byte())
         Dim cmd As String = Chr(data(2)) & Chr(data(3))
@@ -133,8 +138,7 @@ Module RadioRobot
             Next
             SendFrame(head)
         ElseIf data.Length > 4 Then
-            registers(cmd) = Hex(data.Skip(4).Aggregate(0UL, Function(v, b) v * 256UL + b))
-            If cmd = "AP" Then apiMode = registers(cmd) <> "0"
+            SetRegister(cmd, Hex(data.Skip(4).Aggregate(0UL, Function(v, b) v * 256UL + b)))
             SendFrame(head)
         ElseIf registers.ContainsKey(cmd) Then
             SendFrame(head.Concat(BigEndian(Convert.ToUInt32(registers(cmd), 16), 2)).ToArray())
