@@ -10,9 +10,8 @@ Public Class RunningProgram
     Public ReadOnly Form As Form1
     Private Shared ReadOnly starts As New Concurrent.BlockingCollection(Of Boolean)
     Private Shared ReadOnly ended As New AutoResetEvent(False)
-    Private Shared ReadOnly programThread As Thread = StartProgramThread()
 
-    Private Shared Function StartProgramThread() As Thread
+    Shared Sub New()
         Dim t As New Thread(Sub()
                                 For Each start In starts.GetConsumingEnumerable()
                                     Call New XBEE_PC_DIY_Remote.My.MyApplication().Run(New String() {})
@@ -21,8 +20,7 @@ Public Class RunningProgram
                             End Sub) With {.IsBackground = True}
         t.SetApartmentState(ApartmentState.STA)
         t.Start()
-        Return t
-    End Function
+    End Sub
 
     Public Sub New()
         starts.Add(True)
