@@ -388,7 +388,7 @@ Public Class Form1
         Try
             fConnected = False
             Try
-                XBeeCurDL = Int16.Parse(ExtractXbeeDL(XBeeDL.Text), System.Globalization.NumberStyles.HexNumber)
+                XBeeCurDL = UInt16.Parse(ExtractXbeeDL(XBeeDL.Text), System.Globalization.NumberStyles.HexNumber)
             Catch ex As Exception
                 XBeeCurDL = 0
                 Debug.Print("Cur DL not set: " + ex.ToString)
@@ -975,8 +975,8 @@ Public Class Form1
     Public Sub XBeeTransReady(ByRef com1 As IO.Ports.SerialPort)
         Dim bAtMYData As Byte()
         ReDim bAtMYData(2)
-        Dim tmpDL As Short
-        tmpDL = Int16.Parse(XBeeMy.Text, System.Globalization.NumberStyles.HexNumber)
+        Dim tmpDL As UShort
+        tmpDL = UInt16.Parse(XBeeMy.Text, System.Globalization.NumberStyles.HexNumber)
         bAtMYData(0) = (tmpDL >> 8)
         bAtMYData(1) = (tmpDL And &HFF)
 

@@ -113,10 +113,16 @@ Public Class RadioTests
     <Fact>
     Public Sub TestSscReadsMyAndDlAndTalksToTheServoController()
         Dim mark = radio.Mark()
-        RunningProgram.Saved(Radio.Port, "1234", "1 - Rover")
+        RunningProgram.Saved(Radio.Port, "1234", "FFFF - every robot")
         Using p As New RunningProgram
             p.Ui(Sub() p.Form.TestSSC.PerformClick())
             Dim lcd = p.Lcd()
+            Assert.Equal({"OK", "1234", "FFFF", "OK"}, lcd.Skip(lcd.Length - 4).ToArray())
+            p.Ui(Sub()
+                     p.Form.XBeeDL.Text = "1 - Rover"
+                     p.Form.TestSSC.PerformClick()
+                 End Sub)
+            lcd = p.Lcd()
             Assert.Equal({"OK", "1234", "1", "OK"}, lcd.Skip(lcd.Length - 4).ToArray())
             Dim ready = radio.WaitFor("^Rover: ready, remote MY 1234$", mark)
             Dim ssc = radio.WaitFor("^Rover: SSC mode$", mark)
