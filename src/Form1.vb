@@ -958,7 +958,7 @@ Public Class Form1
             End If
         Catch ex2 As TimeoutException
         Catch ex As Exception
-            Me.LCDLB.Items.Add("Check and Transmite exception: " + ex.ToString)
+            Me.Invoke(New SetTextCallback(AddressOf AddItemToLB), New Object() {"Check and Transmite exception: " + ex.ToString})
         End Try
         If fNewPacketMsgMode And fDataHasChanged And fNewPacketMsgSent = False Then
             Dim tmp As Byte()

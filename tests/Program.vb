@@ -12,6 +12,8 @@ Public Class RunningProgram
     Private Shared ReadOnly ended As New AutoResetEvent(False)
 
     Shared Sub New()
+        ' As under a debugger on Windows, a control touched from a thread other than its own throws.
+        Control.CheckForIllegalCrossThreadCalls = True
         Dim t As New Thread(Sub()
                                 For Each start In starts.GetConsumingEnumerable()
                                     Call New XBEE_PC_DIY_Remote.My.MyApplication().Run(New String() {})

@@ -51,6 +51,13 @@ Public Class Radio
         robot.StandardInput.Flush()
     End Sub
 
+    ' A stray byte on the serial line, as noise puts it there.
+    Public Sub Noise()
+        Using line As New IO.FileStream(FarEnd, IO.FileMode.Open, IO.FileAccess.Write, IO.FileShare.ReadWrite, 1)
+            line.WriteByte(&H55)
+        End Using
+    End Sub
+
     ' Waits for a line the robot prints after the mark that matches the pattern; returns its index.
     Public Function WaitFor(ByVal pattern As String, ByVal mark As Integer, Optional ByVal milliseconds As Integer = 8000) As Integer
         Dim found As Integer = -1

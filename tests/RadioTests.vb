@@ -43,6 +43,7 @@ Public Class RadioTests
     <Fact>
     Public Sub RobotStringsValuesAndSoundsReachTheLcdList()
         Using p = Connected("1 - Rover")
+            radio.Noise()
             radio.Say("str hello")
             radio.Say("from 7 from afar")
             radio.Say("val 258")
@@ -51,6 +52,7 @@ Public Class RadioTests
             Assert.True(RunningProgram.WaitUntil(Function() p.Lcd().Contains("after the sound")), "the robot's string did not arrive")
             Dim lcd = p.Lcd()
             Assert.Equal({"hello", "7: from afar", "258", "after the sound"}, lcd.SkipWhile(Function(l) l <> "hello").ToArray())
+            Assert.Contains(lcd, Function(l) l.StartsWith("Check and Transmite exception: System.ApplicationException: Not XBee Packet Delim"))
             Disconnect(p)
         End Using
     End Sub
