@@ -1358,13 +1358,13 @@ Exit1:
 
             If imageWidth = 0 Or imageHeight = 0 Then
                 ReturnError(hPipe, "Error - missing image dimensions before image data!")
-                End
+                Throw New InvalidDataException("Image data came before its width and height")
             End If
             If dataLen <> imageWidth * imageHeight * 3 Then
                 ReturnError(hPipe, "Error - length of data and dimensions of image" & vbNewLine & _
                 "           disagree! (width:" & imageWidth & " height:" & imageHeight & _
                 " len:" & dataLen & ")" & vbNewLine)
-                End
+                Throw New InvalidDataException("Image data length " & dataLen & " does not match width " & imageWidth & " and height " & imageHeight)
             End If
 
             ReDim imagePixels(0 To dataLen)
@@ -1465,97 +1465,101 @@ Exit1:
 
         XBSW.Start()
 
-        Using com1 As IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(XBeeCommport, 38400, Parity.None)
-            com1.Handshake = Handshake.None
-            com1.DtrEnable = False
-            com1.NewLine = Chr(13)
-            VBPipe.ReportProgress(10)
+        Try
+            Using com1 As IO.Ports.SerialPort = My.Computer.Ports.OpenSerialPort(XBeeCommport, 38400, Parity.None)
+                com1.Handshake = Handshake.None
+                com1.DtrEnable = False
+                com1.NewLine = Chr(13)
+                VBPipe.ReportProgress(10)
 
-            ' accept a message from the client
-            ' wait for a client to connect.
-            While VBPipe.CancellationPending = False
+                ' accept a message from the client
+                ' wait for a client to connect.
+                While VBPipe.CancellationPending = False
 
-                VBPipe.ReportProgress(20)
-                lreturnVal = ConnectNamedPipe(hPipe, Nothing)
-                If lreturnVal > 0 Then
-                    VBPipe.ReportProgress(22)
-                    ' read bytes from pipe
-                    imageCount = 0
-                    cntRead = 0
-                    Length = 0
-
-                    While VBPipe.CancellationPending = False
-                        imageCount = imageCount + 1
+                    VBPipe.ReportProgress(20)
+                    lreturnVal = ConnectNamedPipe(hPipe, Nothing)
+                    If lreturnVal > 0 Then
+                        VBPipe.ReportProgress(22)
+                        ' read bytes from pipe
+                        imageCount = 0
+                        cntRead = 0
+                        Length = 0
 
                         While VBPipe.CancellationPending = False
-                            Length = ReadInteger(hPipe)
+                            imageCount = imageCount + 1
 
-                            If Length <= 0 Then
-                                GoTo DoneReading
-                            End If
+                            While VBPipe.CancellationPending = False
+                                Length = ReadInteger(hPipe)
 
-                            Dim name() As Byte
-                            If Length < MAX_VARNAME_SIZE Then
-                                l_bytes = Length
-                                ReDim name(0 To Length - 1)
-                                ReadFile(CInt(hPipe), name(0), CInt(Length), l_bytes, Nothing)
+                                If Length <= 0 Then
+                                    GoTo DoneReading
+                                End If
+
+                                Dim name() As Byte
+                                If Length < MAX_VARNAME_SIZE Then
+                                    l_bytes = Length
+                                    ReDim name(0 To Length - 1)
+                                    ReadFile(CInt(hPipe), name(0), CInt(Length), l_bytes, Nothing)
+                                Else
+                                    ' chop off
+                                    l_bytes = MAX_VARNAME_SIZE
+                                    ReDim name(0 To MAX_VARNAME_SIZE - 1)
+                                    ReadFile(CInt(hPipe), name(0), MAX_VARNAME_SIZE - 1, l_bytes, Nothing)
+                                    SetFilePointer(CInt(hPipe), Length - MAX_VARNAME_SIZE + 1, 0, FILE_CURRENT)
+                                End If
+
+                                Length = ReadInteger(hPipe)
+
+                                If Length < DATA_BUFFER Then
+                                    l_bytes = Length
+                                    ReadFile(CInt(hPipe), data(0), CInt(Length), l_bytes, Nothing)
+                                End If
+
+                                ProcessVariable(hPipe, name, data, Length)
+                                CheckAndTransmitDataPacket(com1)
+                                VBPipe.ReportProgress(50)
+                            End While
+
+    DoneReading:
+
+                            ' at the end of the read loop
+                            '     Length will be < 0 if we read a quit short-circuit from the stream in the tight loop
+                            If Length >= 0 Then
+                                ' process our data
+                                Me.Process()
+
+                                ' return result to client as a series of pipe variables        
+                                ReturnBytesVariable(hPipe, "image", imagePixels, imageWidth * imageHeight * 3)
+                                ReturnIntVariable(hPipe, "count", imageCount)
+                                ' done-command
+                                WriteFile(CInt(hPipe), intToByte(0), 4, cntRead, Nothing)
+                                FlushFileBuffers(hPipe)
                             Else
-                                ' chop off
-                                l_bytes = MAX_VARNAME_SIZE
-                                ReDim name(0 To MAX_VARNAME_SIZE - 1)
-                                ReadFile(CInt(hPipe), name(0), MAX_VARNAME_SIZE - 1, l_bytes, Nothing)
-                                SetFilePointer(CInt(hPipe), Length - MAX_VARNAME_SIZE + 1, 0, FILE_CURRENT)
+                                ' otherwise, if we had the QUIT command, don't write anything to the pipe
+                                Exit While
                             End If
 
-                            Length = ReadInteger(hPipe)
-
-                            If Length < DATA_BUFFER Then
-                                l_bytes = Length
-                                ReadFile(CInt(hPipe), data(0), CInt(Length), l_bytes, Nothing)
+                            If cntRead <= 0 Then
+                                Exit While
                             End If
-
-                            ProcessVariable(hPipe, name, data, Length)
-                            CheckAndTransmitDataPacket(com1)
-                            VBPipe.ReportProgress(50)
                         End While
 
-DoneReading:
-
-                        ' at the end of the read loop
-                        '     Length will be < 0 if we read a quit short-circuit from the stream in the tight loop
-                        If Length >= 0 Then
-                            ' process our data
-                            Me.Process()
-
-                            ' return result to client as a series of pipe variables        
-                            ReturnBytesVariable(hPipe, "image", imagePixels, imageWidth * imageHeight * 3)
-                            ReturnIntVariable(hPipe, "count", imageCount)
-                            ' done-command
-                            WriteFile(CInt(hPipe), intToByte(0), 4, cntRead, Nothing)
-                            FlushFileBuffers(hPipe)
-                        Else
-                            ' otherwise, if we had the QUIT command, don't write anything to the pipe
-                            Exit While
-                        End If
-
-                        If cntRead <= 0 Then
-                            Exit While
-                        End If
-                    End While
-
-                    iCode = -1
-                    WriteFile(CInt(hPipe), intToByte(Length), 4, cntRead, Nothing)
-                    FlushFileBuffers(CInt(hPipe))
-                    DisconnectNamedPipe(hPipe)
-                    Exit While
-                End If
-            End While
-            XBeeTransNotReady(com1)
-            VBPipe.ReportProgress(90)
-        End Using
-        CloseHandle(CInt(hPipe))
-        VBPipe.ReportProgress(99)
-        RunningWithPipe = False
+                        iCode = -1
+                        WriteFile(CInt(hPipe), intToByte(Length), 4, cntRead, Nothing)
+                        FlushFileBuffers(CInt(hPipe))
+                        DisconnectNamedPipe(hPipe)
+                        Exit While
+                    End If
+                End While
+                XBeeTransNotReady(com1)
+                VBPipe.ReportProgress(90)
+            End Using
+        Finally
+            CloseHandle(CInt(hPipe))
+            CloseHandle(CInt(hEvent))
+            VBPipe.ReportProgress(99)
+            RunningWithPipe = False
+        End Try
     End Sub
 
     Private Sub VBPipe_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles VBPipe.ProgressChanged
@@ -1645,7 +1649,8 @@ DoneReading:
             End If
         Else
             Connect.Text = "Connect"
-
+            Connect_pipe.Enabled = False
+            VBPipe.CancelAsync()
         End If
 
     End Sub

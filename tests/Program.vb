@@ -10,13 +10,18 @@ Public Class RunningProgram
     Public ReadOnly Form As Form1
     Private Shared ReadOnly starts As New Concurrent.BlockingCollection(Of Boolean)
     Private Shared ReadOnly ended As New AutoResetEvent(False)
+    Private Shared running As Boolean
 
     Shared Sub New()
         ' As under a debugger on Windows, a control touched from a thread other than its own throws.
         Control.CheckForIllegalCrossThreadCalls = True
+        ' A program that ends the whole process, as End does, fails the test run instead of ending it quietly.
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() If running Then Environment.FailFast("the program ended the test process")
         Dim t As New Thread(Sub()
                                 For Each start In starts.GetConsumingEnumerable()
+                                    running = True
                                     Call New XBEE_PC_DIY_Remote.My.MyApplication().Run(New String() {})
+                                    running = False
                                     ended.Set()
                                 Next
                             End Sub) With {.IsBackground = True}

@@ -158,6 +158,44 @@ Public Class RadioTests
             radio.WaitFor("^Rover: not ready$", served)
             Assert.True(RunningProgram.WaitUntil(Function() p.Lcd().Contains("*** VBPipe closed ***")), "the pipe worker did not end")
             Assert.Equal({"160", "176", "Connect", "True", "True"}, p.Ui(Function() {p.Form.CogX.Text, p.Form.CogY.Text, p.Form.Connect.Text, p.Form.Connect.Enabled.ToString, p.Form.Connect_pipe.Enabled.ToString}))
+
+            ' Conn-RoboRelm pressed again while frames come in ends the link.
+            p.Ui(Sub() p.Form.Connect_pipe.PerformClick())
+            Assert.True(RunningProgram.WaitUntil(Function() IO.File.Exists("/tmp/rrpipe")), "the pipe was not created again")
+            client = Process.Start(New ProcessStartInfo("mono", RunningProgram.Built("VisionClient") & " 32 24 8 3 1000") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+            Assert.StartsWith("frame 1: ", client.StandardOutput.ReadLine())
+            p.Ui(Sub() p.Form.Connect_pipe.PerformClick())
+            Assert.True(RunningProgram.WaitUntil(Function() p.Lcd().Count(Function(l) l = "*** VBPipe closed ***") = 2 AndAlso p.Ui(Function() p.Form.Connect_pipe.Enabled)), "the pipe worker was not stopped")
+            Assert.True(client.WaitForExit(10000), "the vision client was not let go")
+
+            ' Image data that disagrees with its size: the vision program is told, the link ends, the program goes on.
+            p.Ui(Sub() p.Form.Connect_pipe.PerformClick())
+            Assert.True(RunningProgram.WaitUntil(Function() IO.File.Exists("/tmp/rrpipe")), "the pipe was not created again")
+            Assert.Equal("error: Error - length of data and dimensions of image" & vbCrLf & "           disagree! (width:32 height:24 len:100)" & vbCrLf, SendImageOfWrongSize())
+            Dim box As Form = Nothing
+            Assert.True(RunningProgram.WaitUntil(Function()
+                                                     box = p.Ui(Function() Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f IsNot p.Form))
+                                                     Return box IsNot Nothing
+                                                 End Function), "the error was not shown")
+            p.Ui(Sub() box.Close())
+            Assert.True(RunningProgram.WaitUntil(Function() p.Lcd().Count(Function(l) l = "*** VBPipe closed ***") = 3), "the pipe was not closed")
+            Assert.True(RunningProgram.WaitUntil(Function() p.Ui(Function() p.Form.Connect.Enabled AndAlso p.Form.Connect_pipe.Enabled)), "the buttons were not enabled again")
         End Using
     End Sub
+
+    ' A vision program's frame whose image is shorter than its width and height say; returns what comes back first.
+    Private Shared Function SendImageOfWrongSize() As String
+        Dim sock As New Net.Sockets.Socket(Net.Sockets.AddressFamily.Unix, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.Unspecified)
+        sock.Connect(New Mono.Unix.UnixEndPoint("/tmp/rrpipe"))
+        Using pipe As New Net.Sockets.NetworkStream(sock, True), reader As New IO.BinaryReader(pipe), writer As New IO.BinaryWriter(pipe)
+            For Each v In {Tuple.Create("width", New Byte() {32, 0}), Tuple.Create("height", New Byte() {24, 0}), Tuple.Create("image", New Byte(99) {})}
+                writer.Write(v.Item1.Length)
+                writer.Write(Text.Encoding.ASCII.GetBytes(v.Item1))
+                writer.Write(v.Item2.Length)
+                writer.Write(v.Item2)
+            Next
+            Dim name = Text.Encoding.ASCII.GetString(reader.ReadBytes(reader.ReadInt32()))
+            Return name & ": " & Text.Encoding.ASCII.GetString(reader.ReadBytes(reader.ReadInt32()))
+        End Using
+    End Function
 End Class

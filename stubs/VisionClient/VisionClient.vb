@@ -19,31 +19,35 @@ Module VisionClient
         Next
         Dim sock As New Socket(AddressFamily.Unix, SocketType.Stream, ProtocolType.Unspecified)
         sock.Connect(New Mono.Unix.UnixEndPoint(If(args.Length > 5, args(5), "/tmp/rrpipe")))
-        Using pipe As New NetworkStream(sock, True)
-            For frame As Integer = 1 To CInt(args(4))
-                SendVariable(pipe, "width", {CByte(width And &HFF), CByte(width >> 8)})
-                SendVariable(pipe, "height", {CByte(height And &HFF), CByte(height >> 8)})
-                SendVariable(pipe, "image", image)
-                SendVariable(pipe, "COG_X", ascii.GetBytes(args(2)))
-                SendVariable(pipe, "COG_Y", ascii.GetBytes(args(3)))
-                SendVariable(pipe, "BLOB_COUNT", ascii.GetBytes("1"))
-                WriteInt(pipe, 0)
-                Dim nameLength As Integer = ReadInt(pipe)
-                Do While nameLength > 0
-                    Dim name As String = ascii.GetString(ReadBytes(pipe, nameLength))
-                    Dim data As Byte() = ReadBytes(pipe, ReadInt(pipe))
-                    If name = "image" Then
-                        Console.WriteLine("frame " & frame & ": image " & data.Length & " bytes, red and blue swapped: " & If(Swapped(image, data), "yes", "no"))
-                    Else
-                        Console.WriteLine("frame " & frame & ": " & name & " = " & ascii.GetString(data))
-                    End If
-                    nameLength = ReadInt(pipe)
-                Loop
-                Threading.Thread.Sleep(100)
-            Next
-            WriteInt(pipe, -1)
-            Console.WriteLine("quit, answered " & ReadInt(pipe))
-        End Using
+        Try
+            Using pipe As New NetworkStream(sock, True)
+                For frame As Integer = 1 To CInt(args(4))
+                    SendVariable(pipe, "width", {CByte(width And &HFF), CByte(width >> 8)})
+                    SendVariable(pipe, "height", {CByte(height And &HFF), CByte(height >> 8)})
+                    SendVariable(pipe, "image", image)
+                    SendVariable(pipe, "COG_X", ascii.GetBytes(args(2)))
+                    SendVariable(pipe, "COG_Y", ascii.GetBytes(args(3)))
+                    SendVariable(pipe, "BLOB_COUNT", ascii.GetBytes("1"))
+                    WriteInt(pipe, 0)
+                    Dim nameLength As Integer = ReadInt(pipe)
+                    Do While nameLength > 0
+                        Dim name As String = ascii.GetString(ReadBytes(pipe, nameLength))
+                        Dim data As Byte() = ReadBytes(pipe, ReadInt(pipe))
+                        If name = "image" Then
+                            Console.WriteLine("frame " & frame & ": image " & data.Length & " bytes, red and blue swapped: " & If(Swapped(image, data), "yes", "no"))
+                        Else
+                            Console.WriteLine("frame " & frame & ": " & name & " = " & ascii.GetString(data))
+                        End If
+                        nameLength = ReadInt(pipe)
+                    Loop
+                    Threading.Thread.Sleep(100)
+                Next
+                WriteInt(pipe, -1)
+                Console.WriteLine("quit, answered " & ReadInt(pipe))
+            End Using
+        Catch ex As IO.IOException
+            Console.WriteLine("the pipe closed: " & ex.Message)
+        End Try
     End Sub
 
     Private Function Swapped(ByVal sent As Byte(), ByVal back As Byte()) As Boolean
