@@ -57,6 +57,7 @@ Public Class Form1
     Public Const ERROR_OPERATION_ABORTED As Long = 995
     Public Const ERROR_IO_INCOMPLETE As Long = 996
     Public Const ERROR_IO_PENDING As Long = 997
+    Public Const ERROR_PIPE_CONNECTED As Long = 535
 
     'mode types
     Public Const PIPE_ACCESS_DUPLEX As Integer = &H3
@@ -1369,7 +1370,11 @@ Exit1:
 
             ReDim imagePixels(0 To dataLen)
             read = 0
-            ReadFile(CInt(hPipe), imagePixels(0), CInt(dataLen), read, o)
+            If dataLen < DATA_BUFFER Then
+                Array.Copy(data, imagePixels, dataLen)
+            Else
+                ReadFile(CInt(hPipe), imagePixels(0), CInt(dataLen), read, o)
+            End If
 
         ElseIf varName = "COG_X" Then
             tmp = System.Text.Encoding.ASCII.GetString(data)
@@ -1392,8 +1397,9 @@ Exit1:
 
         Else
 
-            If dataLen > DATA_BUFFER Then
-                SetFilePointer(CInt(hPipe), CInt(dataLen), 0, FILE_CURRENT)
+            If dataLen >= DATA_BUFFER Then
+                Dim skipped(0 To dataLen) As Byte
+                ReadFile(CInt(hPipe), skipped(0), CInt(dataLen), read, o)
             Else
                 s = System.Text.Encoding.ASCII.GetString(data)
                 s = s.Substring(0, dataLen)
@@ -1478,7 +1484,7 @@ Exit1:
 
                     VBPipe.ReportProgress(20)
                     lreturnVal = ConnectNamedPipe(hPipe, Nothing)
-                    If lreturnVal > 0 Then
+                    If lreturnVal > 0 Or Marshal.GetLastWin32Error() = ERROR_PIPE_CONNECTED Then
                         VBPipe.ReportProgress(22)
                         ' read bytes from pipe
                         imageCount = 0
@@ -1505,7 +1511,8 @@ Exit1:
                                     l_bytes = MAX_VARNAME_SIZE
                                     ReDim name(0 To MAX_VARNAME_SIZE - 1)
                                     ReadFile(CInt(hPipe), name(0), MAX_VARNAME_SIZE - 1, l_bytes, Nothing)
-                                    SetFilePointer(CInt(hPipe), Length - MAX_VARNAME_SIZE + 1, 0, FILE_CURRENT)
+                                    Dim skipped(0 To Length - MAX_VARNAME_SIZE) As Byte
+                                    ReadFile(CInt(hPipe), skipped(0), Length - MAX_VARNAME_SIZE + 1, l_bytes, Nothing)
                                 End If
 
                                 Length = ReadInteger(hPipe)

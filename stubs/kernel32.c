@@ -11,7 +11,6 @@
 
 #define MAX_HANDLES 64
 #define INVALID_HANDLE_VALUE (-1)
-#define FILE_CURRENT 1
 
 static struct {
     int used, listen_fd, client_fd;
@@ -110,23 +109,6 @@ int32_t WriteFile(int32_t h, const uint8_t *buffer, int32_t count, int32_t *writ
 }
 
 int32_t FlushFileBuffers(int32_t h) { return valid(h); }
-
-/* FILE_CURRENT skips that many bytes of what the client sent. */
-int32_t SetFilePointer(int32_t h, int32_t distance, int32_t distance_high, int32_t method)
-{
-    uint8_t scrap[4096];
-    int32_t skipped = 0, got;
-    if (method != FILE_CURRENT)
-        return -1;
-    while (skipped < distance) {
-        int32_t n = distance - skipped < (int32_t)sizeof scrap ? distance - skipped : (int32_t)sizeof scrap;
-        ReadFile(h, scrap, n, &got, NULL);
-        skipped += got;
-        if (got < n)
-            break;
-    }
-    return skipped;
-}
 
 int32_t DisconnectNamedPipe(int32_t h)
 {

@@ -7,8 +7,8 @@
 Module VisionClient
 
     Sub Main(ByVal args As String())
-        If args.Length < 5 OrElse CInt(args(0)) * CInt(args(1)) * 3 < 1024 Then
-            Console.WriteLine("usage: VisionClient.exe WIDTH HEIGHT COG_X COG_Y FRAMES [socket path] (WIDTH*HEIGHT*3 at least 1024)")
+        If args.Length < 5 Then
+            Console.WriteLine("usage: VisionClient.exe WIDTH HEIGHT COG_X COG_Y FRAMES [socket path]")
             Environment.Exit(2)
         End If
         Dim width As Integer = CInt(args(0)), height As Integer = CInt(args(1))
