@@ -1440,7 +1440,6 @@ Exit1:
         Dim data(0 To DATA_BUFFER) As Byte
         Dim hEvent As Long
         Dim Length As Integer
-        Dim iCode
         RunningWithPipe = True
 
 
@@ -1505,21 +1504,21 @@ Exit1:
                                 If Length < MAX_VARNAME_SIZE Then
                                     l_bytes = Length
                                     ReDim name(0 To Length - 1)
-                                    ReadFile(CInt(hPipe), name(0), CInt(Length), l_bytes, Nothing)
+                                    ReadFile(hPipe, name(0), Length, l_bytes, Nothing)
                                 Else
                                     ' chop off
                                     l_bytes = MAX_VARNAME_SIZE
                                     ReDim name(0 To MAX_VARNAME_SIZE - 1)
-                                    ReadFile(CInt(hPipe), name(0), MAX_VARNAME_SIZE - 1, l_bytes, Nothing)
+                                    ReadFile(hPipe, name(0), MAX_VARNAME_SIZE - 1, l_bytes, Nothing)
                                     Dim skipped(0 To Length - MAX_VARNAME_SIZE) As Byte
-                                    ReadFile(CInt(hPipe), skipped(0), Length - MAX_VARNAME_SIZE + 1, l_bytes, Nothing)
+                                    ReadFile(hPipe, skipped(0), Length - MAX_VARNAME_SIZE + 1, l_bytes, Nothing)
                                 End If
 
                                 Length = ReadInteger(hPipe)
 
                                 If Length < DATA_BUFFER Then
                                     l_bytes = Length
-                                    ReadFile(CInt(hPipe), data(0), CInt(Length), l_bytes, Nothing)
+                                    ReadFile(hPipe, data(0), Length, l_bytes, Nothing)
                                 End If
 
                                 ProcessVariable(hPipe, name, data, Length)
@@ -1539,7 +1538,7 @@ Exit1:
                                 ReturnBytesVariable(hPipe, "image", imagePixels, imageWidth * imageHeight * 3)
                                 ReturnIntVariable(hPipe, "count", imageCount)
                                 ' done-command
-                                WriteFile(CInt(hPipe), intToByte(0), 4, cntRead, Nothing)
+                                WriteFile(hPipe, intToByte(0), 4, cntRead, Nothing)
                                 FlushFileBuffers(hPipe)
                             Else
                                 ' otherwise, if we had the QUIT command, don't write anything to the pipe
@@ -1551,9 +1550,8 @@ Exit1:
                             End If
                         End While
 
-                        iCode = -1
-                        WriteFile(CInt(hPipe), intToByte(Length), 4, cntRead, Nothing)
-                        FlushFileBuffers(CInt(hPipe))
+                        WriteFile(hPipe, intToByte(Length), 4, cntRead, Nothing)
+                        FlushFileBuffers(hPipe)
                         DisconnectNamedPipe(hPipe)
                         Exit While
                     End If
@@ -1562,7 +1560,7 @@ Exit1:
                 VBPipe.ReportProgress(90)
             End Using
         Finally
-            CloseHandle(CInt(hPipe))
+            CloseHandle(hPipe)
             CloseHandle(CInt(hEvent))
             VBPipe.ReportProgress(99)
             RunningWithPipe = False
