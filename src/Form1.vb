@@ -976,10 +976,10 @@ Public Class Form1
     Public Sub XBeeTransReady(ByRef com1 As IO.Ports.SerialPort)
         Dim bAtMYData As Byte()
         ReDim bAtMYData(2)
-        Dim tmpDL As UShort
-        tmpDL = UInt16.Parse(XBeeMy.Text, System.Globalization.NumberStyles.HexNumber)
-        bAtMYData(0) = (tmpDL >> 8)
-        bAtMYData(1) = (tmpDL And &HFF)
+        Dim tmpMY As UShort
+        tmpMY = UInt16.Parse(XBeeMy.Text, System.Globalization.NumberStyles.HexNumber)
+        bAtMYData(0) = (tmpMY >> 8)
+        bAtMYData(1) = (tmpMY And &HFF)
 
         SendXBeePacket(com1, XBEE_TRANS_READY, 2, bAtMYData)
         XBSW.Reset()
