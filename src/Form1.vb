@@ -1601,13 +1601,13 @@ Exit1:
         Connect.Text = "Connect"
     End Sub
 
-    Private Sub LCDLB_MouseDown1(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LCDLB.MouseDown
+    Private Sub LCDLB_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles LCDLB.MouseDown
         If e.Button = Windows.Forms.MouseButtons.Right Then
             LCDLB.ContextMenuStrip = PMTerminal
         End If
     End Sub
 
-    Private Sub LCDLBClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LBTerminalClear.Click
+    Private Sub LBTerminalClear_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LBTerminalClear.Click
         LCDLB.Items.Clear()
     End Sub
 
