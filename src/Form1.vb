@@ -943,7 +943,7 @@ Public Class Form1
                         fNewPacketMsgMode = False
                     ElseIf pRx(pOffset + PKT_BTNLOW) = XBEE_RECV_DISP_VAL Then
                         If wLen = 2 Then
-                            DisplayRemoteValue((CUShort(pRx(pOffset + PKT_BTNLOW + 1)) << 8) + pRx(pOffset + PKT_BTNLOW + 1 + 1))
+                            DisplayRemoteValue((CUShort(pRx(pOffset + PKT_BTNLOW + 1)) << 8) + pRx(pOffset + PKT_BTNLOW + 2))
                         End If
                     ElseIf pRx(pOffset + PKT_BTNLOW) = XBEE_RECV_DISP_STR Then
 
@@ -1380,7 +1380,7 @@ Exit1:
             tmp = System.Text.Encoding.ASCII.GetString(data)
             tmp = tmp.Substring(0, dataLen)
             If imageWidth > 0 Then
-                cogVal = Val(tmp) * 255 / CDbl(imageWidth)
+                cogVal = Val(tmp) * 255 / imageWidth
             End If
             DataPacket(PKT_RJOYLR) = (128 - ((cogVal - 128) / 2))
             fDataHasChanged = True
@@ -1389,7 +1389,7 @@ Exit1:
             tmp = System.Text.Encoding.ASCII.GetString(data)
             tmp = tmp.Substring(0, dataLen)
             If imageHeight > 0 Then
-                cogVal = Val(tmp) * 255 / CDbl(imageHeight)
+                cogVal = Val(tmp) * 255 / imageHeight
             End If
             DataPacket(PKT_RJOYUD) = (128 - ((cogVal - 128) / 2))
             fDataHasChanged = True
